@@ -10,11 +10,11 @@ Partial Public Class SQLContext
     End Function
 
     Iterator Function ExecuteReader(Of T)(ByVal command As String) As IEnumerable(Of T)
-        Using dbConnection = OpenConnection()
-            Using dbCommand = dbConnection.CreateCommand()
-                dbCommand.CommandType = CommandType.Text
-                dbCommand.CommandText = command
-                Dim dataReader = dbCommand.ExecuteReader()
+        Dim dbConnection = OpenConnection()
+        Using dbCommand = dbConnection.CreateCommand()
+            dbCommand.CommandType = CommandType.Text
+            dbCommand.CommandText = command
+            Using dataReader = dbCommand.ExecuteReader()
                 Do While dataReader.Read()
                     Dim values(dataReader.FieldCount - 1) As Object
                     Dim res = dataReader.GetValues(values)
@@ -33,17 +33,16 @@ Partial Public Class SQLContext
     Public Property LastError As String
     Public Function ExecuteCommand(ByVal command As String) As Integer
         Dim res As Integer
-        Using dbConnection = OpenConnection()
-            Using dbCommand = dbConnection.CreateCommand()
-                dbCommand.CommandType = CommandType.Text
-                dbCommand.CommandText = command
-                Try
-                    res = dbCommand.ExecuteNonQuery
-                Catch ex As Exception
-                    LastError = ex.Message
-                    res = -1
-                End Try
-            End Using
+        Dim dbConnection = OpenConnection()
+        Using dbCommand = dbConnection.CreateCommand()
+            dbCommand.CommandType = CommandType.Text
+            dbCommand.CommandText = command
+            Try
+                res = dbCommand.ExecuteNonQuery
+            Catch ex As Exception
+                LastError = ex.Message
+                res = -1
+            End Try
         End Using
         Return res
     End Function
@@ -60,10 +59,7 @@ Partial Public Class SQLContext
 
     Public Function Delete(Of T)(ByVal obj As T) As Integer
         Dim affectedCount As Integer
-        Dim ent = Me.Entities(Of T)()
-        Dim key = ent.GetKey(obj)
-        Dim value = EntityUtils.GetEntityKeyValue(key.Value)
-        DeleteWhere(Of T)(Function(w) value)
+        affectedCount = DeleteData(obj)
         Return affectedCount
     End Function
 
@@ -80,14 +76,15 @@ Partial Public Class SQLContext
         Else
             [criteria] = "WHERE [" + ent.TableEntityName + "]." + [criteria]
         End If
+        totalRecordsCount = ExecScalar(Of Integer)(Me, "SELECT count(*) FROM [" + ent.TableEntityName + "] " + [criteria])
         If String.IsNullOrEmpty([orderBy]) Then
-            [orderBy] = "rw"
+            [orderBy] = "OrganizeKey"
         End If
         Dim res As String = ""
         If VersionID = 2005 OrElse VersionID = 2000 Then
-            res = "SELECT " + String.Join(",", list) & Environment.NewLine & " FROM (" + Environment.NewLine & " SELECT " + ent.TableEntityName + ".*," & Environment.NewLine & " ROW_NUMBER() OVER (ORDER BY [" + ent.TableEntityName + "]." & orderBy + " ) as rw, " & Environment.NewLine & "         count(*) over () as totalrecords" & Environment.NewLine & "        FROM " + ent.TableEntityName & Environment.NewLine & [criteria] & Environment.NewLine & " ) as b" & Environment.NewLine & " WHERE b.rw between " + String.Format("{0}+1 AND {0}+{1}+0", pageSize, pageIndex) & Environment.NewLine & " ORDER BY b." & orderBy
+            res = "SELECT " + String.Join(",", list) & Environment.NewLine & " FROM (" + Environment.NewLine & " SELECT " + ent.TableEntityName + ".*," & Environment.NewLine & " ROW_NUMBER() OVER (ORDER BY [" + ent.TableEntityName + "]." & orderBy + " ) as rw, " & Environment.NewLine & "         count(*) over () as totalrecords" & Environment.NewLine & "        FROM " + ent.TableEntityName & Environment.NewLine & [criteria] & Environment.NewLine & " ) as b" & Environment.NewLine & " WHERE b.rw between " + String.Format("{0}*{1}+1 AND ({0}+1)*{1}", pageIndex, pageSize) & Environment.NewLine & " ORDER BY b." & orderBy
         Else
-            res = "SELECT " + String.Join(",", list) & Environment.NewLine & " FROM " & Environment.NewLine & " (select " + ent.TableEntityName + ".*," & Environment.NewLine & "         ROW_NUMBER() over ( order by [" + ent.TableEntityName + "]." & orderBy + ") as rw," & Environment.NewLine & "         MAX(rw) over () as totalrecords" & Environment.NewLine & "        FROM " + ent.TableEntityName & Environment.NewLine & [criteria] & Environment.NewLine & " ) tbl" & Environment.NewLine & " WHERE tbl.rw between " + String.Format("{0}+1 AND {0}+{1}+0", pageSize, pageIndex) & Environment.NewLine & " ORDER BY " + orderBy
+            res = "SELECT " + String.Join(",", list) & Environment.NewLine & " FROM " & Environment.NewLine & " (select " + ent.TableEntityName + ".*," & Environment.NewLine & "         ROW_NUMBER() over ( order by [" + ent.TableEntityName + "]." & orderBy + ") as rw," & Environment.NewLine & "         count(*) over () as totalrecords" & Environment.NewLine & "        FROM " + ent.TableEntityName & Environment.NewLine & [criteria] & Environment.NewLine & " ) tbl" & Environment.NewLine & " WHERE tbl.rw between " + String.Format("{0}*{1}+1 AND ({0}+1)*{1}", pageIndex, pageSize) & Environment.NewLine & " ORDER BY " + orderBy
         End If
         Return res
     End Function
@@ -194,6 +191,39 @@ Partial Public Class SQLContext
 
     Public Function GetFields(Of T)() As String
         Return DbSet(Of T).GetFields()
+    End Function
+
+    Private Function DbSet(Of T)() As DbSet(Of T)
+        Return New DbSet(Of T)(Me)
+    End Function
+
+    ''' <summary>The SQL Server version's year: 2000 and 2005 pick the first paging form.</summary>
+    Public Property VersionID As Integer
+
+    Private EntityList As New Dictionary(Of Type, TableEntity)
+
+    ''' <summary>The context's one TableEntity for T, made on the first call.</summary>
+    Public Function Entities(Of T)() As TableEntity
+        If Not EntityList.ContainsKey(GetType(T)) Then
+            EntityList.Add(GetType(T), New TableEntity(FindTableColumnsMetaInfo(Of T)(Nothing, Nothing)))
+        End If
+        Return EntityList(GetType(T))
+    End Function
+
+    Private Function GetParsedTables(Of TSource, TResult)(ByVal expression As Expression(Of Func(Of TSource, TResult))) As Dictionary(Of String, ColumnInformation)
+        Return Entities(Of TSource)().OrganizedEntityMap
+    End Function
+
+    ''' <summary>Set by DeleteWhere: the next ExportToMSSQL writes a DELETE, and clears it.</summary>
+    Private IsRootDeleteCall As Boolean
+
+    Friend Function ExportToMSSQL(Of T)(ByVal predicate As Expression(Of Func(Of T, Boolean))) As String
+        Dim source = " FROM [" + Entities(Of T)().TableEntityName + "] WHERE " + EntityUtils.CreateWhereExpression(predicate, GetParsedTables(predicate))
+        If IsRootDeleteCall Then
+            IsRootDeleteCall = False
+            Return "DELETE" + source
+        End If
+        Return "SELECT " + GetFields(Of T)() + source
     End Function
 
 End Class

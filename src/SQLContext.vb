@@ -37,7 +37,7 @@ End Enum
 ''' <summary>
 ''' This class maps annotated classes to table rows and runs commands on a single shared connection.
 ''' </summary>
-Public Class SQLContext
+Partial Public Class SQLContext
     Implements IDisposable
 
     ''' <summary>Вызывается при открытии дополнительного соединения</summary>
@@ -114,10 +114,14 @@ Public Class SQLContext
                 Else
                     Select Case Column.ColumnType
                         Case ColumnTypes.DateTime
-                            ' The value's ToString must match SQL_DATE_FORMAT exactly under the
-                            ' current culture, or ParseExact throws FormatException.
-                            PropInfo.SetValue(ClassInstance, Date.ParseExact(DataInfo.ColumnValues(Column.ColumnName).ToString,
-                                                                         SQL_DATE_FORMAT, Nothing), Nothing)
+                            ' A Date from the database is set as it is; text is parsed with
+                            ' SQL_DATE_FORMAT.
+                            If TypeOf DataInfo.ColumnValues(Column.ColumnName) Is Date Then
+                                PropInfo.SetValue(ClassInstance, DataInfo.ColumnValues(Column.ColumnName), Nothing)
+                            Else
+                                PropInfo.SetValue(ClassInstance, Date.ParseExact(DataInfo.ColumnValues(Column.ColumnName).ToString,
+                                                                             SQL_DATE_FORMAT, Nothing), Nothing)
+                            End If
                         Case Else
                             PropInfo.SetValue(ClassInstance, DataInfo.ColumnValues(Column.ColumnName), Nothing)
                     End Select
@@ -216,9 +220,10 @@ Public Class SQLContext
     End Function
 
     ''' <summary>
-    ''' This format is used only when reading DateTime values back. Writes send DateTime parameters.
+    ''' This format is used when reading DateTime text back and for Date literals in the SQL text of
+    ''' EntityUtils. Writes send DateTime parameters.
     ''' </summary>
-    Private Const SQL_DATE_FORMAT As String = "yyyy-MM-dd HH:mm:ss"
+    Friend Const SQL_DATE_FORMAT As String = "yyyy-MM-dd HH:mm:ss"
 
     <DebuggerStepThrough()> _
     Public Function SelectData(Of TClass)(ByVal SQLText As String) As IEnumerable(Of TClass)
@@ -280,8 +285,7 @@ Public Class SQLContext
     Public Function DeleteData(Of TClass)(ByVal Data As TClass) As Integer
 
         Dim DataInfo = FromObjectToDataInfo(Of TClass)(Data)
-        ' SingleOrDefault throws InvalidOperationException when more than one property is marked
-        ' as primary key.
+        If DataInfo.ColumnList.Where(Function(ci As ColumnInformation) ci.PrimaryKey).Count > 1 Then Throw New SQLPrimaryKeyNotSingleException
         Dim ColumnPK = DataInfo.ColumnList.Where(Function(ci As ColumnInformation) ci.PrimaryKey).SingleOrDefault
         If ColumnPK Is Nothing Then Throw New SQLPrimaryKeyNotFoundException
 
@@ -300,6 +304,7 @@ Public Class SQLContext
     Public Function UpdateData(Of TClass)(ByVal Data As TClass) As Integer
 
         Dim DataInfo = FromObjectToDataInfo(Of TClass)(Data)
+        If DataInfo.ColumnList.Where(Function(ci As ColumnInformation) ci.PrimaryKey).Count > 1 Then Throw New SQLPrimaryKeyNotSingleException
         Dim ColumnPK = DataInfo.ColumnList.Where(Function(ci As ColumnInformation) ci.PrimaryKey).SingleOrDefault
         If ColumnPK Is Nothing Then Throw New SQLPrimaryKeyNotFoundException
 
@@ -307,8 +312,10 @@ Public Class SQLContext
         Dim Values As New List(Of Object)
 
         For Each KeyValue In DataInfo.ColumnValues
-            ' Every column except the key is written here, including Autoincrement and
-            ' Programmable ones.
+            ' Every column except the key is written here, but for the Autoincrement and
+            ' Programmable ones, which the database assigns.
+            Dim CurColumn = DataInfo.ColumnList.Where(Function(ci) ci.ColumnName = KeyValue.Key).Single
+            If CurColumn.Autoincrement OrElse CurColumn.Programmable Then Continue For
             If KeyValue.Key <> ColumnPK.ColumnName Then 'Microsoft.Jet
                 _SB1.Append("[")
                 _SB1.Append(KeyValue.Key)
@@ -316,7 +323,6 @@ Public Class SQLContext
                 If KeyValue.Value Is Nothing Then
                     _SB1.Append("null,")
                 Else
-                    Dim CurColumn = DataInfo.ColumnList.Where(Function(ci) ci.ColumnName = KeyValue.Key).Single
                     _SB1.Append(ParameterMarker(Values.Count))
                     _SB1.Append(",")
                     Values.Add(ToParameterValue(CurColumn, KeyValue.Value))
@@ -420,8 +426,10 @@ Public Class SQLContext
         Using cmd As IDbCommand = Connection.CreateCommand
             cmd.CommandType = CommandType.Text
             cmd.CommandText = SQLText
-            ' A DBNull result cannot be converted to a value type and throws InvalidCastException.
-            Return CType(cmd.ExecuteScalar(), TResult)
+            ' A DBNull result gives Nothing, TResult's default.
+            Dim Result = cmd.ExecuteScalar()
+            If TypeOf Result Is DBNull Then Return Nothing
+            Return CType(Result, TResult)
         End Using
     End Function
 
@@ -528,6 +536,10 @@ Public Class SQLContext
         Public PrimaryKey As Boolean = False
         Public Autoincrement As Boolean = False
         Public Programmable As Boolean = False
+
+        Public Function GetTableFieldName() As String
+            Return "[" & ColumnName & "]"
+        End Function
     End Class
 
 End Class
