@@ -33,7 +33,8 @@ Friend Class DbSet(Of T)
     ''' so that is T's own.
     ''' </summary>
     Public Function GetRelation() As Dictionary(Of String, TableEntity)
-        Return New Dictionary(Of String, TableEntity) From {{Context.Entities(Of T)().TableEntityName, Context.Entities(Of T)()}}
+        Dim Entity = Context.Entities(Of T)()
+        Return New Dictionary(Of String, TableEntity) From {{Entity.TableEntityName, Entity}}
     End Function
 
 End Class
