@@ -20,8 +20,9 @@ Friend Class DbSet(Of T)
     End Function
 
     Public Function GetFieldsNameWithValue(ByVal self As SQLContext, ByVal obj As T, ByVal separator As String) As String()
-        Return SQLContext.FromObjectToDataInfo(obj).ColumnValues.Select(
-            Function(kv) "[" & kv.Key & "]" & separator & EntityUtils.ToSqlLiteral(kv.Value)).ToArray()
+        Dim DataInfo = SQLContext.FromObjectToDataInfo(obj)
+        Return DataInfo.ColumnList.Select(Function(c) c.GetTableFieldName() & separator &
+                                              EntityUtils.ToSqlLiteral(DataInfo.ColumnValues(c.ColumnName))).ToArray()
     End Function
 
     Public Function GetFieldsWithValue(ByVal obj As T) As String
