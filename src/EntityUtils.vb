@@ -96,6 +96,7 @@ Friend Module EntityUtils
     End Function
 
     Friend Function ToSqlLiteral(ByVal value As Object) As String
+        If TypeOf value Is Byte() Then Return "0x" & Convert.ToHexString(DirectCast(value, Byte()))
         Select Case Type.GetTypeCode(value?.GetType())
             Case TypeCode.Empty, TypeCode.DBNull
                 Return "NULL"

@@ -191,9 +191,9 @@ Partial Public Class SQLContext
             End If
 
             ' Only Text and DateTime change how values are converted. Integral, Fractional and
-            ' Bool values pass through unchanged.
+            ' Bool values pass through unchanged. A Nullable property takes the type of its value.
             If CurColumn.ColumnType = ColumnTypes.Auto Then
-                Select Case PropInfo.PropertyType.Name
+                Select Case If(Nullable.GetUnderlyingType(PropInfo.PropertyType), PropInfo.PropertyType).Name
                     Case "Byte", "Int16", "Int32", "Int64", "Decimal", "SByte", "UInt16", "UInt32", "UInt64"
                         CurColumn.ColumnType = ColumnTypes.Integral
                     Case "Single", "Double"
@@ -204,10 +204,11 @@ Partial Public Class SQLContext
                         CurColumn.ColumnType = ColumnTypes.DateTime
                     Case "Boolean"
                         CurColumn.ColumnType = ColumnTypes.Bool
+                    Case "Byte[]"
+                        ' Binary values stay Auto and pass through unchanged.
                     Case Else
-                        ' Any unlisted type becomes Text, and ToParameterValue then sends its
-                        ' ToString. For example, Nullable(Of Integer) has the name "Nullable`1",
-                        ' so it is sent as a string.
+                        ' Any other unlisted type becomes Text, and ToParameterValue then sends
+                        ' its ToString.
                         CurColumn.ColumnType = ColumnTypes.Text
                 End Select
             End If

@@ -17,6 +17,13 @@ Public Class OnlyKey
     Public Property Id As Long
 End Class
 
+Public Class Attachment
+    <PrimaryKey()>
+    Public Property Id As Long
+    Public Property Data As Byte()
+    Public Property Taken As Date?
+End Class
+
 Public Class NoKey
     Public Property Name As String
 End Class
@@ -103,6 +110,12 @@ Public Class SQLContextTests
             Assert.Equal(5L, SQLContext.ExecScalar(Of Long)(Context, "SELECT Id FROM People WHERE FullName = 'Eve'"))
             Assert.Equal(10, SQLContext.ExecScalar(Of Integer)(Context, "SELECT Twice FROM People WHERE Id = 5"))
             Assert.Throws(Of SQLColumnsNotFoundException)(Function() Context.InsertData(New OnlyKey))
+            ' Binary and nullable values go as they are, not as their text.
+            Context.ExecuteCommand("CREATE TABLE Attachment (Id INTEGER PRIMARY KEY, Data BLOB, Taken DATETIME)")
+            Context.InsertData(New Attachment With {.Id = 1, .Data = {1, 2}, .Taken = AnnBorn})
+            Dim Saved = Context.SelectData(Of Attachment)("SELECT * FROM Attachment").Single()
+            Assert.Equal(New Byte() {1, 2}, Saved.Data)
+            Assert.Equal(AnnBorn, Saved.Taken.Value)
         End Using
     End Sub
 
@@ -197,6 +210,7 @@ Public Class SQLContextTests
             Assert.Equal("[Id]=1,[FullName]='A''nn',[Age]=30,[Born]='1990-05-06 07:08:09',[OrganizeKey]=3,[Twice]=0",
                          Context.GetFieldsWithValue(Of Person)(Ann))
             Assert.Equal("[Age] > 30", Context.GetFieldsNameWithValue(Context, Ann, " > ")(2))
+            Assert.Equal("[Id]=1,[Data]=0x0102,[Taken]=NULL", Context.GetFieldsWithValue(Of Attachment)(New Attachment With {.Id = 1, .Data = {1, 2}}))
             Assert.Same(Context.Entities(Of Person)(), Context.GetRelation(Of Person)()("People"))
         End Using
     End Sub
