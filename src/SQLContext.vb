@@ -60,10 +60,13 @@ Partial Public Class SQLContext
         Me.Connection = Connection
         If Connection IsNot Nothing Then
             ConnectionString = Connection.ConnectionString
+            AppliedConnectionString = ConnectionString
         End If
     End Sub
 
     Private Connection As IDbConnection
+    ''' <summary>The string last given to Connection, which may hide its password once open.</summary>
+    Private AppliedConnectionString As String
 
     ''' <summary>
     ''' The connection is created on first use and then reused. It stays open between calls until
@@ -73,12 +76,14 @@ Partial Public Class SQLContext
         If Connection Is Nothing Then
             Connection = System.Data.SqlClient.SqlClientFactory.Instance.CreateConnection
             Connection.ConnectionString = ConnectionString
+            AppliedConnectionString = ConnectionString
         End If
         ' If ConnectionString changed after creation, the connection is closed before the new
         ' string is set. An open connection does not accept a new string.
-        If ConnectionString <> Connection.ConnectionString Then
+        If ConnectionString <> AppliedConnectionString Then
             Connection.Close()
             Connection.ConnectionString = ConnectionString
+            AppliedConnectionString = ConnectionString
         End If
         If Connection.State = ConnectionState.Closed Then
             Connection.Open()
@@ -274,12 +279,13 @@ Partial Public Class SQLContext
 
         Dim Connection = OpenConnection()
 
-        Dim cmd As IDbCommand = Connection.CreateCommand
-        cmd.CommandText = String.Format("insert into [{0}]({1}) values({2})", DataInfo.TableName, _SB1.ToString, _SB2.ToString)
-        AddParameters(cmd, Values)
-        Dim Result = cmd.ExecuteNonQuery
+        Using cmd As IDbCommand = Connection.CreateCommand
+            cmd.CommandText = String.Format("insert into [{0}]({1}) values({2})", DataInfo.TableName, _SB1.ToString, _SB2.ToString)
+            AddParameters(cmd, Values)
+            Dim Result = cmd.ExecuteNonQuery
 
-        Return Result
+            Return Result
+        End Using
 
     End Function
 
@@ -291,14 +297,15 @@ Partial Public Class SQLContext
         If ColumnPK Is Nothing Then Throw New SQLPrimaryKeyNotFoundException
 
         Dim Connection = OpenConnection()
-        Dim cmd As IDbCommand = Connection.CreateCommand
-        Dim Values As New List(Of Object)
-        cmd.CommandText = String.Format("delete from [{0}] where [{1}] = {2}",
-                                        DataInfo.TableName, ColumnPK.ColumnName, ParameterMarker(Values.Count))
-        Values.Add(ToParameterValue(ColumnPK, DataInfo.ColumnValues(ColumnPK.ColumnName)))
-        AddParameters(cmd, Values)
-        Dim Result = cmd.ExecuteNonQuery
-        Return Result
+        Using cmd As IDbCommand = Connection.CreateCommand
+            Dim Values As New List(Of Object)
+            cmd.CommandText = String.Format("delete from [{0}] where [{1}] = {2}",
+                                            DataInfo.TableName, ColumnPK.ColumnName, ParameterMarker(Values.Count))
+            Values.Add(ToParameterValue(ColumnPK, DataInfo.ColumnValues(ColumnPK.ColumnName)))
+            AddParameters(cmd, Values)
+            Dim Result = cmd.ExecuteNonQuery
+            Return Result
+        End Using
 
     End Function
 
@@ -338,13 +345,14 @@ Partial Public Class SQLContext
         End If
 
         Dim Connection = OpenConnection()
-        Dim cmd As IDbCommand = Connection.CreateCommand
-        cmd.CommandText = String.Format("update [{0}] set {1} where [{2}] = {3}",
-                                        DataInfo.TableName, _SB1.ToString, ColumnPK.ColumnName, ParameterMarker(Values.Count))
-        Values.Add(ToParameterValue(ColumnPK, DataInfo.ColumnValues(ColumnPK.ColumnName)))
-        AddParameters(cmd, Values)
-        Dim Result = cmd.ExecuteNonQuery
-        Return Result
+        Using cmd As IDbCommand = Connection.CreateCommand
+            cmd.CommandText = String.Format("update [{0}] set {1} where [{2}] = {3}",
+                                            DataInfo.TableName, _SB1.ToString, ColumnPK.ColumnName, ParameterMarker(Values.Count))
+            Values.Add(ToParameterValue(ColumnPK, DataInfo.ColumnValues(ColumnPK.ColumnName)))
+            AddParameters(cmd, Values)
+            Dim Result = cmd.ExecuteNonQuery
+            Return Result
+        End Using
 
     End Function
 
