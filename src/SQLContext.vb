@@ -241,8 +241,8 @@ Partial Public Class SQLContext
     Public Function InsertData(Of TClass)(ByVal Data As TClass) As Integer
 
         Dim DataInfo = FromObjectToDataInfo(Of TClass)(Data)
-        Dim _SB1 As New StringBuilder
-        Dim _SB2 As New StringBuilder
+        Dim ColumnsSQL As New StringBuilder
+        Dim ValuesSQL As New StringBuilder
         Dim Values As New List(Of Object)
 
         For Each KeyValue In DataInfo.ColumnValues
@@ -252,27 +252,27 @@ Partial Public Class SQLContext
             ' columns are never inserted.
             If Not (Column.Autoincrement AndAlso CType(KeyValue.Value, Long) = 0) Then     'Microsoft.Jet
                 If Column.Programmable Then Continue For
-                _SB1.Append("[")
-                _SB1.Append(KeyValue.Key)
-                _SB1.Append("],")
+                ColumnsSQL.Append("[")
+                ColumnsSQL.Append(KeyValue.Key)
+                ColumnsSQL.Append("],")
                 If KeyValue.Value Is Nothing Then
-                    _SB2.Append("null,")
+                    ValuesSQL.Append("null,")
                 Else
                     ' The marker index is Values.Count before the Add, so markers stay in step
                     ' with AddParameters. A Nothing value is written as a literal null and uses no
                     ' index. For example, values (5, Nothing, "a") give @p0, null, @p1.
-                    _SB2.Append(ParameterMarker(Values.Count))
-                    _SB2.Append(",")
+                    ValuesSQL.Append(ParameterMarker(Values.Count))
+                    ValuesSQL.Append(",")
                     Values.Add(ToParameterValue(Column, KeyValue.Value))
                 End If
             End If
         Next
 
-        If _SB1.Length > 0 Then
-            ' Both builders grow together, so if _SB1 is non-empty _SB2 also ends with a comma to
-            ' strip.
-            _SB1.Remove(_SB1.Length - 1, 1)
-            _SB2.Remove(_SB2.Length - 1, 1)
+        If ColumnsSQL.Length > 0 Then
+            ' Both builders grow together, so if ColumnsSQL is non-empty ValuesSQL also ends with a
+            ' comma to strip.
+            ColumnsSQL.Remove(ColumnsSQL.Length - 1, 1)
+            ValuesSQL.Remove(ValuesSQL.Length - 1, 1)
         Else
             Throw New SQLColumnsNotFoundException("Нет столбцов или имеется только столбец первичного ключа. Вставка невозможна в режиме автоинкремента в такие таблицы")
         End If
@@ -280,7 +280,7 @@ Partial Public Class SQLContext
         Dim Connection = OpenConnection()
 
         Using cmd As IDbCommand = Connection.CreateCommand
-            cmd.CommandText = String.Format("insert into [{0}]({1}) values({2})", DataInfo.TableName, _SB1.ToString, _SB2.ToString)
+            cmd.CommandText = String.Format("insert into [{0}]({1}) values({2})", DataInfo.TableName, ColumnsSQL.ToString, ValuesSQL.ToString)
             AddParameters(cmd, Values)
             Dim Result = cmd.ExecuteNonQuery
 
@@ -316,7 +316,7 @@ Partial Public Class SQLContext
         Dim ColumnPK = DataInfo.ColumnList.Where(Function(ci As ColumnInformation) ci.PrimaryKey).SingleOrDefault
         If ColumnPK Is Nothing Then Throw New SQLPrimaryKeyNotFoundException
 
-        Dim _SB1 As New StringBuilder()
+        Dim AssignmentsSQL As New StringBuilder()
         Dim Values As New List(Of Object)
 
         For Each KeyValue In DataInfo.ColumnValues
@@ -325,21 +325,21 @@ Partial Public Class SQLContext
             Dim CurColumn = DataInfo.ColumnList.Where(Function(ci) ci.ColumnName = KeyValue.Key).Single
             If CurColumn.Autoincrement OrElse CurColumn.Programmable Then Continue For
             If KeyValue.Key <> ColumnPK.ColumnName Then 'Microsoft.Jet
-                _SB1.Append("[")
-                _SB1.Append(KeyValue.Key)
-                _SB1.Append("]=")
+                AssignmentsSQL.Append("[")
+                AssignmentsSQL.Append(KeyValue.Key)
+                AssignmentsSQL.Append("]=")
                 If KeyValue.Value Is Nothing Then
-                    _SB1.Append("null,")
+                    AssignmentsSQL.Append("null,")
                 Else
-                    _SB1.Append(ParameterMarker(Values.Count))
-                    _SB1.Append(",")
+                    AssignmentsSQL.Append(ParameterMarker(Values.Count))
+                    AssignmentsSQL.Append(",")
                     Values.Add(ToParameterValue(CurColumn, KeyValue.Value))
                 End If
             End If
         Next
 
-        If _SB1.Length > 0 Then
-            _SB1.Remove(_SB1.Length - 1, 1)
+        If AssignmentsSQL.Length > 0 Then
+            AssignmentsSQL.Remove(AssignmentsSQL.Length - 1, 1)
         Else
             Throw New SQLColumnsNotFoundException("Нет столбцов или имеется только столбец первичного ключа. Обновление невозможно в таких таблицах")
         End If
@@ -347,7 +347,7 @@ Partial Public Class SQLContext
         Dim Connection = OpenConnection()
         Using cmd As IDbCommand = Connection.CreateCommand
             cmd.CommandText = String.Format("update [{0}] set {1} where [{2}] = {3}",
-                                            DataInfo.TableName, _SB1.ToString, ColumnPK.ColumnName, ParameterMarker(Values.Count))
+                                            DataInfo.TableName, AssignmentsSQL.ToString, ColumnPK.ColumnName, ParameterMarker(Values.Count))
             Values.Add(ToParameterValue(ColumnPK, DataInfo.ColumnValues(ColumnPK.ColumnName)))
             AddParameters(cmd, Values)
             Dim Result = cmd.ExecuteNonQuery
