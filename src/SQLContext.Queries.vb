@@ -95,12 +95,12 @@ Partial Public Class SQLContext
         If criteria IsNot Nothing Then
             [Exp] = EntityUtils.CreateWhereExpression(criteria, ent.OrganizedEntityMap)
         End If
-        Dim s = ExpandServer()
+        Dim recordsCount = ExpandServer()
         Dim orderExp As String = ""
         If orderBy IsNot Nothing Then
             orderExp = EntityUtils.GetColumnOrder(orderBy, GetParsedTables(orderBy))
         End If
-        Dim sql = GeneratePageNativeSQL(Of T)(pageSize, pageIndex, [Exp], orderExp, s)
+        Dim sql = GeneratePageNativeSQL(Of T)(pageSize, pageIndex, [Exp], orderExp, recordsCount)
         Return sql
     End Function
 
@@ -111,10 +111,10 @@ Partial Public Class SQLContext
             Dim criteriaExpression = EntityUtils.CreateWhereExpression(criteria, ent.OrganizedEntityMap)
             [Exp] = criteriaExpression
         End If
-        Dim s = ExpandServer()
-        Dim res = GeneratePageNativeSQL(Of T)(ent.PageSize, ent.PageIndex, [Exp], "", s)
+        Dim recordsCount = ExpandServer()
+        Dim res = GeneratePageNativeSQL(Of T)(ent.PageSize, ent.PageIndex, [Exp], "", recordsCount)
         ent.LastExecutedQuery = res
-        ent.RecordsCount = s
+        ent.RecordsCount = recordsCount
         Return ReadExecute(Of T)(res)
     End Function
 
