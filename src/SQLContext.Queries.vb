@@ -17,7 +17,7 @@ Partial Public Class SQLContext
             Using dataReader = dbCommand.ExecuteReader()
                 Do While dataReader.Read()
                     Dim values(dataReader.FieldCount - 1) As Object
-                    Dim res = dataReader.GetValues(values)
+                    dataReader.GetValues(values)
                     Dim columnValues As New Dictionary(Of String, Object)
                     For i = 0 To dataReader.FieldCount - 1
                         columnValues.Add(dataReader.GetName(i), values(i))
@@ -134,7 +134,7 @@ Partial Public Class SQLContext
             [Exp] = criteriaExpression
         End If
         Dim recordsCount As Integer
-        Dim res = GeneratePageNativeSQL(Of T)(0, -1, [Exp], "", recordsCount)
+        GeneratePageNativeSQL(Of T)(0, -1, [Exp], "", recordsCount)
         Return recordsCount
     End Function
 
