@@ -3,7 +3,6 @@ Imports System.Linq.Expressions
 Imports System.Data.SqlClient
 
 Partial Public Class SQLContext
-    Implements IDisposable
 
     Public Function Read(Of T)(ByVal sql As String) As IEnumerable(Of T)
         Return New QueryResult(Of T)(Me, sql)
